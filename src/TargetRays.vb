@@ -107,7 +107,6 @@ Public Class TargetRays
         Dim LineDum As Line
         Dim newround As Point3d
         Dim int7 As Integer
-        Dim int8 As Integer
         Dim int11 As Integer
         Dim PointBdum As Point3d
         Dim int5 As Integer
@@ -266,19 +265,16 @@ Public Class TargetRays
                 Next
             Next
         Next
-        ' int8 counts the surfaces culled for never being hit.
-        int8 = 0
         For int5 = 0 To Trues.BranchCount - 1
             If Not Trues.Item(New GH_Path(int5), 0) Then
                 Srfs.RemovePath(New GH_Path(int5 + 1))
-                int8 = int8 + 1
             End If
         Next
 
         For int5 = 0 To Ints.BranchCount - 1
             For int6 = 0 To Ints.Branch(int5).Count - 1
                 For int11 = 0 To Srfs.BranchCount - 1
-                    If int11 + int8 = Ints.Item(New GH_Path(int5), int6) Then
+                    If Srfs.Path(int11).Indices(0) - 1 = Ints.Item(New GH_Path(int5), int6) Then
                         Pthb.Add(RayVecS, New GH_Path(int11))
                     Else
                         Pthb.Add(val1, New GH_Path(int11))
