@@ -25,7 +25,7 @@ Module Program
         Console.WriteLine("Guid: {0}", component.ComponentGuid)
         Console.WriteLine("Icon: {0}x{1}", component.Icon_24x24.Width, component.Icon_24x24.Height)
 
-        Dim inputs(component.Params.Input.Count - 1) As Collections.IEnumerable
+        Dim inputs(component.Params.Input.Count - 1) As List(Of Object)
         For i As Integer = 0 To inputs.Length - 1
             inputs(i) = New List(Of Object)
         Next
@@ -38,7 +38,7 @@ Module Program
                 Console.Error.WriteLine("No input is called " & nickname)
                 Return 1
             End If
-            CType(inputs(index), List(Of Object)).Add(ParseValue(line.Substring(nickname.Length).Trim()))
+            inputs(index).Add(ParseValue(line.Substring(nickname.Length).Trim()))
         Next
 
         Dim access As New GH_DataAccess(inputs)

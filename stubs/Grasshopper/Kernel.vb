@@ -9,6 +9,7 @@ Namespace Grasshopper.Kernel
         tree
     End Enum
 
+    ' A registered parameter; the stand-in keeps no type for it, so every Register_ call adds one alike.
     Public Class GH_Param
         Public Property Name As String
         Public Property NickName As String
