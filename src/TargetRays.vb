@@ -244,10 +244,10 @@ Public Class TargetRays
                                   VecLs.Insert(New Vector3d(crv_int.Item(0).PointA.X - Pts.Item(New GH_Path(int5), int21).X, crv_int.Item(0).PointA.Y - Pts.Item(New GH_Path(int5), int21).Y, crv_int.Item(0).PointA.Z - Pts.Item(New GH_Path(int5), int21).Z), New GH_Path(int5), int21)
                                   VecDumRev = New Vector3d(Pts.Item(New GH_Path(int5), int21).X - crv_int.Item(0).PointA.X, Pts.Item(New GH_Path(int5), int21).Y - crv_int.Item(0).PointA.Y, Pts.Item(New GH_Path(int5), int21).Z - crv_int.Item(0).PointA.Z)
                                   ' Rotating the vector that points back toward the ray start
-                                  ' by 22/7 radians (about 3.1429, a half turn) about the
+                                  ' by pi radians (a half turn) about the
                                   ' surface normal mirrors it into the reflected direction for
                                   ' the next bounce.
-                                  VecDumRev.Rotate(22 / 7, srfX.NormalAt(U, V))
+                                  VecDumRev.Rotate(Math.PI, srfX.NormalAt(U, V))
                                   VecLs.Insert(VecDumRev, New GH_Path(int5), int21 + 1)
                                   Pts.Insert(CType(pt_UV, Point3d), New GH_Path(int5), int21 + 1)
                                   VecNorms.Insert(srfX.NormalAt(U, V), New GH_Path(int5), int21 + 1)

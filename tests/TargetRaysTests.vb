@@ -44,7 +44,7 @@ Public Class TargetRaysTests
 
     <Fact>
     Public Sub RaysReflectBetweenWalls()
-        Dim access As GH_DataAccess = Solve({New Point3d(0, 0, 0)}, {New Point3d(10, 2, 0)}, {Wall(5), Wall(-5), Roof}, {3})
+        Dim access As GH_DataAccess = Solve({New Point3d(0, 0, 0)}, {New Point3d(10, 2, 0)}, {Wall(5), Roof, Wall(-5)}, {3})
 
         Dim points As List(Of Point3d) = Branch(Of Point3d)(access, 0, 0)
         Assert.Equal(New Point3d(0, 0, 0), points(0))
@@ -53,11 +53,11 @@ Public Class TargetRaysTests
 
         Dim vectors As List(Of Vector3d) = Branch(Of Vector3d)(access, 1, 0)
         Assert.True(vectors(1).X < 0 AndAlso vectors(2).X > 0, "each reflection leaves the wall on the side it came from")
-        Assert.Equal({-1, 0, 1, 0}, Branch(Of Integer)(access, 6, 0))
+        Assert.Equal({-1, 0, 2, 0}, Branch(Of Integer)(access, 6, 0))
         Assert.Equal(points.Count + 1, CType(access.Output(8), DataTree(Of Polyline)).Branch(0)(0).Count)
 
         Dim surfaces As DataTree(Of Surface) = access.Output(4)
-        Assert.Equal({New GH_Path(1), New GH_Path(2)}, {surfaces.Path(0), surfaces.Path(1)})
+        Assert.Equal({New GH_Path(1), New GH_Path(3)}, {surfaces.Path(0), surfaces.Path(1)})
         Assert.Equal(2, CType(access.Output(7), DataTree(Of Boolean)).BranchCount)
         Assert.Equal({False, True, False, True}, Branch(Of Boolean)(access, 7, 0))
         Assert.Equal({False, False, True, False}, Branch(Of Boolean)(access, 7, 1))
