@@ -70,7 +70,6 @@ Public Class TargetRays
         Dim VecPtA As New List(Of Point3d)
         Dim VecPtB As New List(Of Vector3d)
         Dim int As Integer
-        Dim val1 As Boolean
         Dim VecLs As DataTree(Of Vector3d)
         Dim NoEnds As New List(Of Point3d)
         Dim VecPts As DataTree(Of Point3d)
@@ -83,7 +82,6 @@ Public Class TargetRays
         Dim UVpts As DataTree(Of Point3d)
         Dim RayPtsT As DataTree(Of Point3d)
         Dim Trues As DataTree(Of Boolean)
-        Dim RayVecS As Boolean
         Sfs = New List(Of Surface)
         int = 0
         Dim i As Integer
@@ -100,7 +98,7 @@ Public Class TargetRays
         Dim val As Boolean
         Dim U As Double
         Dim V As Double
-        Dim pt_UV As Object
+        Dim pt_UV As Point3d
         Dim int3 As Integer
         Dim LineRevDum As Line
         Dim VecDumRev As Vector3d
@@ -112,10 +110,8 @@ Public Class TargetRays
         Dim int5 As Integer
         Dim rayPoly As Polyline
         Dim PointBdum2 As Point3d
-        Dim PtADum1 As Point3d
         Dim int21 As Integer
         Dim VecDumAdd As Vector3d
-        Dim VecDumAdd2 As Vector3d
 
         '== Data Retrieval==
 
@@ -135,9 +131,6 @@ Public Class TargetRays
         PolyLns = New DataTree(Of Polyline)
         Ints = New DataTree(Of Integer)
         Pthb = New DataTree(Of Boolean)
-        ' A comparison is used to set the flags: RayVecS is True and val1 is False.
-        RayVecS = 1 = 1
-        val1 = 1 = 0
 
         '== Base Ray ==
 
@@ -167,7 +160,7 @@ Public Class TargetRays
             VecPtB.Add(CType(PointBdum, Vector3d))
             ' The first UV entry is an origin placeholder, and Ints gets -1 at the source to
             ' mean no surface.
-            NoEnds.Add(CType(New Vector3d(0, 0, 0), Point3d))
+            NoEnds.Add(New Point3d(0, 0, 0))
         Next
 
         For int5 = 0 To Vecs.Count-1
@@ -180,7 +173,7 @@ Public Class TargetRays
 
         Trues = New DataTree(Of Boolean)
         For int5 = 0 To Sfs.Count-1
-            Trues.Add(val1, New GH_Path(int5))
+            Trues.Add(False, New GH_Path(int5))
         Next
         ' When Bounces is 0 or negative the loop does not run, and each path keeps only its
         ' source entry.
@@ -222,16 +215,16 @@ Public Class TargetRays
                             ' The stored path point is the surface point at the rounded UV
                             ' rather than the exact intersection point.
                             pt_UV = srfX.PointAt(U, V)
-                            val = 0 = 1
+                            val = False
                             For int3 = 0 To Pts.Branch(int5).Count - 1
                                 ' A hit whose surface point already lies on this path is
                                 ' ignored, so a ray cannot bounce twice off the same spot.
-                                If Pts.Item(New GH_Path(int5), int3) = CType(pt_UV, Point3d) Then val = 1 = 1
+                                If Pts.Item(New GH_Path(int5), int3) = pt_UV Then val = True
                             Next
                             If Not val Then
                                 ' Index 0 of surface int11's branch becomes True once that
                                 ' surface is hit by any ray.
-                                Trues.Insert(RayVecS, New GH_Path(int11), 0)
+                                Trues.Insert(True, New GH_Path(int11), 0)
                                 LineDum = New Line(New Point3d(0, 0, 0), New Vector3d(crv_int.Item(0).PointA.X - Pts.Item(New GH_Path(int5), int21).X, crv_int.Item(0).PointA.Y - Pts.Item(New GH_Path(int5), int21).Y, crv_int.Item(0).PointA.Z - Pts.Item(New GH_Path(int5), int21).Z))
                                 LineRevDum = New Line(New Point3d(0, 0, 0), VecLs.Item(New GH_Path(int5), int21))
                                 ' A new hit replaces the current segment only if it is nearer
@@ -249,7 +242,7 @@ Public Class TargetRays
                                   ' the next bounce.
                                   VecDumRev.Rotate(Math.PI, srfX.NormalAt(U, V))
                                   VecLs.Insert(VecDumRev, New GH_Path(int5), int21 + 1)
-                                  Pts.Insert(CType(pt_UV, Point3d), New GH_Path(int5), int21 + 1)
+                                  Pts.Insert(pt_UV, New GH_Path(int5), int21 + 1)
                                   VecNorms.Insert(srfX.NormalAt(U, V), New GH_Path(int5), int21 + 1)
                                   newround = New Point3d(U, V, 0)
                                   VecPts.Insert(newround, New GH_Path(int5), int21 + 1)
@@ -275,9 +268,9 @@ Public Class TargetRays
             For int6 = 0 To Ints.Branch(int5).Count - 1
                 For int11 = 0 To Srfs.BranchCount - 1
                     If Srfs.Path(int11).Indices(0) - 1 = Ints.Item(New GH_Path(int5), int6) Then
-                        Pthb.Add(RayVecS, New GH_Path(int11))
+                        Pthb.Add(True, New GH_Path(int11))
                     Else
-                        Pthb.Add(val1, New GH_Path(int11))
+                        Pthb.Add(False, New GH_Path(int11))
                     End If
                 Next
             Next
@@ -286,23 +279,16 @@ Public Class TargetRays
         RayPtsT = New DataTree(Of Point3d)
         ' Each polyline starts at the path's first point, the source.
         For int5 = 0 To Pts.BranchCount - 1
-            PtADum = Pts.Item(New GH_Path(int5), 0)
-            PtBDum = Pts.Item(New GH_Path(int5), 0)
-            PtADum1 = Pts.Item(New GH_Path(int5), 0)
-            RayPtsT.Add(New Point3d(PtADum.X, PtBDum.Y, PtADum1.Z), New GH_Path(int5))
+            RayPtsT.Add(Pts.Item(New GH_Path(int5), 0), New GH_Path(int5))
         Next
 
         For int5 = 0 To Pts.BranchCount - 1
             For int7 = 0 To Pts.Branch(int5).Count - 1
                 PtADum = Pts.Item(New GH_Path(int5), int7)
                 VecDumAdd = VecLs.Item(New GH_Path(int5), int7)
-                PtBDum = Pts.Item(New GH_Path(int5), int7)
-                VecDumAdd2 = VecLs.Item(New GH_Path(int5), int7)
-                PtADum1 = Pts.Item(New GH_Path(int5), int7)
-                VecDumAdd = VecLs.Item(New GH_Path(int5), int7)
                 ' Each later vertex is the path point plus its vector, which is the end of
                 ' that segment.
-                PointBdum2 = New Point3d(PtADum.X + VecDumAdd.X, PtBDum.Y + VecDumAdd2.Y, PtADum1.Z + VecDumAdd.Z)
+                PointBdum2 = New Point3d(PtADum.X + VecDumAdd.X, PtADum.Y + VecDumAdd.Y, PtADum.Z + VecDumAdd.Z)
                 RayPtsT.Add(PointBdum2, New GH_Path(int5))
             Next
             rayPoly = New Polyline(RayPtsT.Branch(int5))
